@@ -75,7 +75,7 @@ Partial Public Class Form1
         ' them.
         If wo.Locked Then
             'User not allowed do modify unassign setting
-            e.NewValue = CType(wo.Unassign, CheckState)
+            e.NewValue = If(wo.Unassign, CheckState.Checked, CheckState.Unchecked)
         Else
             'Update work object to reflect state of checkbox
             wo.Unassign = Convert.ToBoolean(e.NewValue)
@@ -442,6 +442,8 @@ Partial Public Class Form1
         '   ECB = output ECF file indicates success!
         '   ECE = output ECF file indicates error.  Details are in the server log.
         m_fswWatcher = New FileSystemWatcher
+        ' Events arrive on the form's thread, which alone may touch txtLog and show messages.
+        m_fswWatcher.SynchronizingObject = Me
         ' No events are raised until PerformCleanup sets EnableRaisingEvents.
         AddHandler m_fswWatcher.Renamed, AddressOf m_fswWatcher_Remaned
 
