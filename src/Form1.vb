@@ -76,6 +76,9 @@ Partial Public Class Form1
         If wo.Locked Then
             'User not allowed do modify unassign setting
             e.NewValue = If(wo.Unassign, CheckState.Checked, CheckState.Unchecked)
+            ' Mono turns the box over whatever NewValue says, so it is set back once the click is done.
+            Dim li As ListViewItem = lvwWorkObjects.Items(e.Index)
+            lvwWorkObjects.BeginInvoke(New MethodInvoker(Sub() li.Checked = wo.Unassign))
         Else
             'Update work object to reflect state of checkbox
             wo.Unassign = Convert.ToBoolean(e.NewValue)

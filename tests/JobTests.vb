@@ -63,13 +63,6 @@ Public Class JobTests
         Return m_lstStarted(m_lstStarted.Count - 1)
     End Function
 
-    Private Function ReadSettings() As String
-        Dim xmlDoc As New XmlDocument
-        xmlDoc.Load(Path.Combine(Program.AppFolder, "SWOCleanup.exe.config"))
-        Return String.Join(",", From strKey In {"FORM_X", "FORM_Y", "FORM_WIDTH", "FORM_HEIGHT", "COL0_WIDTH"}
-                                Select xmlDoc.SelectSingleNode("//add[@key='" & strKey & "']/@value").Value)
-    End Function
-
     <Fact>
     Public Sub Start_PlacesAndSizesTheWindowFromTheSettings()
         Assert.Equal("10,20,330,260,150", Start().Bounds())
@@ -83,6 +76,101 @@ Public Class JobTests
         WriteSettings("FORM_X", CStr(rctArea.Width - 99), "COL0_WIDTH", "5000")
         Assert.Equal("0,20,330,260,1000", Start().Bounds())
     End Sub
+
+    <Fact>
+    Public Sub Load_MergesTheGenSWOFileWithTheSavedChoices()
+        WriteSaved("<swo name=""Beta"" unassign=""False"" locked=""True"" /><swo name=""GAMMA"" unassign=""False"" locked=""False"" />" &
+                   "<swo name=""Old"" unassign=""True"" locked=""False"" />")
+        Assert.Equal({"Alpha,True,Red,True", "Beta,False,Gray,False", "Gamma,False,WindowText,False"}, Start().Items())
+    End Sub
+
+    <Fact>
+    Public Sub Choose_AClickSetsUnassignButALockedObjectKeepsItsStoredChoice()
+        WriteSaved("<swo name=""Alpha"" unassign=""True"" locked=""True"" /><swo name=""Beta"" unassign=""False"" locked=""True"" />" &
+                   "<swo name=""Gamma"" unassign=""True"" locked=""False"" />")
+        Dim prg As Program = Start()
+        Assert.Equal({"Checked", "Unchecked"}, From strName In {"Alpha", "Beta"} Select prg.AnswerToClick(strName))
+        For Each strName As String In {"Alpha", "Beta", "Gamma"}
+            prg.ClickBox(strName)
+        Next
+        Assert.Equal({"Alpha,True,Gray,True", "Beta,False,Gray,False", "Gamma,False,WindowText,False"}, prg.Items())
+    End Sub
+
+    <Fact>
+    Public Sub PerformCleanup_WritesTheECFFileIntoThePollFolder()
+        WriteSaved("<swo name=""Beta"" unassign=""False"" locked=""False"" />")
+        File.WriteAllText(Path.Combine(m_strECFFolder, "SWOCleanup.ece"), "")
+        Dim prg As Program = Start()
+        prg.Click("btnPerformCleanup")
+        Dim strECF As String = File.ReadAllText(Path.Combine(m_strECFFolder, "SWOCleanup.ecf"))
+        Assert.Equal(String.Join(Environment.NewLine,
+            "TYPE                    = WORK_OBJECT", "",
+            "OBJECTS                 = Alpha", "ACTION                  = UPDATE", "UNASSIGN_CLIENTS        = ALL", "",
+            "OBJECTS                 = Alpha", "ACTION                  = UPDATE", "UNASSIGN_CLIENT_GROUPS  = Stores, Depots", "",
+            "OBJECTS                 = Gamma", "ACTION                  = UPDATE", "UNASSIGN_CLIENTS        = ALL", "", ""), strECF)
+        Assert.Equal(strECF, File.ReadAllText(Path.Combine(Program.AppFolder, "SWOCleanup.ec_")))
+        Assert.Equal({"SWOCleanup.ecf"}, Directory.GetFiles(m_strECFFolder).Select(AddressOf Path.GetFileName))
+        Assert.Equal("Generating ECF file to unassign clients...done." & vbCrLf & "Purging old ECF files...done." & vbCrLf &
+                     "Copying ECF file to " & m_strECFFolder & "\SWOCleanup.ecf...done." & vbCrLf &
+                     "Waiting for RemoteWare to poll ECF folder...", prg.WaitForLog(""))
+    End Sub
+
+    <Fact>
+    Public Sub PerformCleanup_StopsWhenThePollFolderIsGone()
+        Dim prg As Program = Start()
+        Directory.Delete(m_strECFFolder)
+        prg.Click("btnPerformCleanup")
+        Assert.Equal({"Could not purge old ECF files from ECF folder, operation cancelled."}, prg.WaitForMessage())
+        Assert.Equal("Generating ECF file to unassign clients...done." & vbCrLf & "Purging old ECF files...done." & vbCrLf, prg.WaitForLog(""))
+        Assert.False(Directory.Exists(m_strECFFolder))
+    End Sub
+
+    <Fact>
+    Public Sub Exit_SavesTheChoicesAndTheWindowThatTheNextStartReadsBack()
+        WriteSaved("<swo name=""Beta"" unassign=""True"" locked=""True"" />")
+        Dim prg As Program = Start()
+        prg.ClickBox("Gamma")
+        prg.Click("btnExit")
+        Dim xmlDoc As New XmlDocument
+        xmlDoc.Load(Path.Combine(Program.AppFolder, "workobjects.xml"))
+        Assert.Equal({"Alpha,True,False", "Beta,True,True", "Gamma,False,False"},
+                     From xmlNode As XmlElement In xmlDoc.SelectNodes("/workObjects/swo")
+                     Select String.Join(",", xmlNode.GetAttribute("name"), xmlNode.GetAttribute("unassign"), xmlNode.GetAttribute("locked")))
+        xmlDoc.Load(Path.Combine(Program.AppFolder, "SWOCleanup.exe.config"))
+        Dim strSaved As String = String.Join(",", From strKey In {"FORM_X", "FORM_Y", "FORM_WIDTH", "FORM_HEIGHT", "COL0_WIDTH"}
+                                                  Select xmlDoc.SelectSingleNode("//add[@key='" & strKey & "']/@value").Value)
+        Assert.StartsWith("10,20,", strSaved)
+        prg = Start()
+        Assert.Equal(strSaved, prg.Bounds())
+        Assert.Equal({"Alpha,True,WindowText,True", "Beta,True,Gray,True", "Gamma,False,WindowText,False"}, prg.Items())
+    End Sub
+
+    <Fact>
+    Public Sub StatusReport_TellsThatRemoteWareCleanedTheWorkObjects()
+        Dim prg As Program = CleanUpWithRemoteWare(GENSWO)
+        Assert.EndsWith("Waiting for RemoteWare to poll ECF folder...done." & vbCrLf & "Waiting for RemoteWare to process ECF file...done." & vbCrLf &
+                        "Work Objects were cleaned successfully!" & vbCrLf, prg.WaitForLog("successfully!"))
+        Assert.Equal({"Work Objects were cleaned successfully!"}, prg.WaitForMessage())
+    End Sub
+
+    <Fact>
+    Public Sub StatusReport_SendsToTheServerLogWhenRemoteWareMetErrors()
+        Dim prg As Program = CleanUpWithRemoteWare(GENSWO.Replace("OBJECTS                 = Gamma", ""))
+        Assert.EndsWith("Waiting for RemoteWare to process ECF file...ERROR" & vbCrLf & "See RemoteWare Server Log for error details." & vbCrLf,
+                        prg.WaitForLog("Server Log"))
+        Assert.Equal({"RemoteWare encountered an error cleaning one or more work objects, see the RemoteWare Server Log for details"}, prg.WaitForMessage())
+    End Sub
+
+    ''' <summary>Starts the RemoteWare stand-in on the poll folder with a GENSWO file of its own, then Perform Cleanup.</summary>
+    Private Function CleanUpWithRemoteWare(ByVal strServerGenSWO As String) As Program
+        Dim strServerGenSWOFile As String = Path.Combine(Directory.CreateDirectory(Path.Combine(m_strTemp, "Server")).FullName, "GENSWO.TXT")
+        File.WriteAllText(strServerGenSWOFile, strServerGenSWO)
+        m_prcRemoteWare = Process.Start(New ProcessStartInfo("mono", String.Format("""{0}"" ""{1}"" ""{2}""",
+            Path.Combine(Program.AppFolder, "RemoteWare.exe"), m_strECFFolder, strServerGenSWOFile)) With {.UseShellExecute = False})
+        Dim prg As Program = Start()
+        prg.Click("btnPerformCleanup")
+        Return prg
+    End Function
 
     ''' <summary>
     ''' The program runs in a process of its own, since it ends by System.Environment.Exit; xdotool

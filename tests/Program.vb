@@ -63,7 +63,21 @@ Public Class Program
         Application.DoEvents()
     End Sub
 
-    Public Function Messages() As String()
+    ''' <summary>The state that the list's ItemCheck handlers give a click on an item's box.</summary>
+    Public Function AnswerToClick(ByVal strName As String) As String
+        Dim lvw As ListView = Control(Of ListView)("lvwWorkObjects")
+        Dim li As ListViewItem = lvw.FindItemWithText(strName)
+        Dim e As New ItemCheckEventArgs(li.Index, If(li.Checked, CheckState.Unchecked, CheckState.Checked), If(li.Checked, CheckState.Checked, CheckState.Unchecked))
+        GetType(ListView).GetMethod("OnItemCheck", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(lvw, {e})
+        Return e.NewValue.ToString()
+    End Function
+
+    Public Function WaitForMessage() As String()
+        Dim dtmEnd As Date = Date.Now.AddSeconds(20)
+        While m_lstMessages.Count = 0 AndAlso Date.Now < dtmEnd
+            Application.DoEvents()
+            Threading.Thread.Sleep(50)
+        End While
         Return m_lstMessages.ToArray()
     End Function
 
