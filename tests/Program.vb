@@ -40,7 +40,7 @@ Public Class Program
         For Each frm As Form In Application.OpenForms.Cast(Of Form)().ToArray()
             If frm IsNot m_frm Then
                 ' Mono's message box keeps its text in the field msgbox_text.
-                m_lstMessages.Add(CStr(frm.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(frm)))
+                m_lstMessages.Add(If(frm.InvokeRequired, "Off the form's thread: ", "") & CStr(frm.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(frm)))
                 frm.Close()
             End If
         Next
