@@ -73,16 +73,13 @@ Public Class Program
     End Function
 
     Public Function WaitForMessage() As String()
-        Dim dtmEnd As Date = Date.Now.AddSeconds(20)
-        While m_lstMessages.Count = 0 AndAlso Date.Now < dtmEnd
-            Application.DoEvents()
-            Threading.Thread.Sleep(50)
-        End While
+        PumpUntil(Function() m_lstMessages.Count > 0)
         Return m_lstMessages.ToArray()
     End Function
 
-    Private Function Control(Of T)(ByVal strName As String) As T
-        Return CType(GetType(SWOCleanup.Form1).GetProperty(strName, BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(m_frm, Nothing), T)
+    Public Function WaitForLog(ByVal strText As String) As String
+        PumpUntil(Function() Control(Of TextBox)("txtLog").Text.Contains(strText))
+        Return Control(Of TextBox)("txtLog").Text
     End Function
 
     Public Sub Click(ByVal strButton As String)
@@ -90,12 +87,16 @@ Public Class Program
         Application.DoEvents()
     End Sub
 
-    Public Function WaitForLog(ByVal strText As String) As String
+    Private Function Control(Of T)(ByVal strName As String) As T
+        Return CType(GetType(SWOCleanup.Form1).GetProperty(strName, BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(m_frm, Nothing), T)
+    End Function
+
+    ''' <summary>Runs the form's events until fnDone holds, 20 seconds at most.</summary>
+    Private Sub PumpUntil(ByVal fnDone As Func(Of Boolean))
         Dim dtmEnd As Date = Date.Now.AddSeconds(20)
-        While Not Control(Of TextBox)("txtLog").Text.Contains(strText) AndAlso Date.Now < dtmEnd
+        While Not fnDone() AndAlso Date.Now < dtmEnd
             Application.DoEvents()
             Threading.Thread.Sleep(50)
         End While
-        Return Control(Of TextBox)("txtLog").Text
-    End Function
+    End Sub
 End Class
