@@ -188,6 +188,7 @@ Partial Public Class Form1
                     End If
                 End If
             End While
+            sr.Close()
 
         Catch ex As Exception
             MessageBox.Show("Fatal error: Could not get work objects from GENSWO file.", "Work Object Cleanup", MessageBoxButtons.OK, MessageBoxIcon.Error)
