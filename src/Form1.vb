@@ -35,7 +35,7 @@ Partial Public Class Form1
 
 #Region "Form methods that handle file system watcher events"
 
-    Private Sub m_fswWatcher_Remaned(ByVal source As Object, ByVal e As System.IO.RenamedEventArgs)
+    Private Sub m_fswWatcher_Renamed(ByVal source As Object, ByVal e As System.IO.RenamedEventArgs)
 
         Dim strFile As String
         strFile = e.Name
@@ -449,7 +449,7 @@ Partial Public Class Form1
         ' Events arrive on the form's thread, which alone may touch txtLog and show messages.
         m_fswWatcher.SynchronizingObject = Me
         ' No events are raised until PerformCleanup sets EnableRaisingEvents.
-        AddHandler m_fswWatcher.Renamed, AddressOf m_fswWatcher_Remaned
+        AddHandler m_fswWatcher.Renamed, AddressOf m_fswWatcher_Renamed
 
         'Set path and filter for file watcher
         m_fswWatcher.Path = m_strECFFolder
