@@ -292,12 +292,11 @@ Partial Public Class Form1
     Private Sub PopulateListView()
 
         'Extract information from work objects and add to the listview
-        Dim li As ListViewItem, liT As ListViewItem, wo As WorkObject
+        Dim li As ListViewItem, wo As WorkObject
 
         For Each wo In m_wocWorkObjects
             li = New ListViewItem
-            liT = li
-            With liT
+            With li
                 .Text = wo.Name
                 .Tag = wo
                 If wo.Locked = True Then .ForeColor = Color.Gray
