@@ -365,8 +365,7 @@ Partial Public Class Form1
                 MessageBox.Show("Invalid value for parameter GENSWO_FILE", "Work Object Cleanup", MessageBoxButtons.OK, MessageBoxIcon.Error)
                 ' The throw only reaches the Catch below, which shows a second, fatal message and
                 ' exits.
-                Dim ex As New Exception
-                Throw (ex)
+                Throw New Exception
             End If
 
             'Get path to ECF Folder
@@ -374,8 +373,7 @@ Partial Public Class Form1
             di = New DirectoryInfo(m_strECFFolder)
             If di.Exists = False Then
                 MessageBox.Show("Invalid value for parameter ECF_FOLDER", "Work Object Cleanup", MessageBoxButtons.OK, MessageBoxIcon.Error)
-                Dim ex As New Exception
-                Throw (ex)
+                Throw New Exception
             End If
 
 
