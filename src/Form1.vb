@@ -338,13 +338,13 @@ Partial Public Class Form1
 
             'Make sure form will fit inside current screen...
             If intFormWidth < 0 Then
-                ' The fallback size 320 by 256 matches the form's MinimumSize.
-                intFormWidth = 320
+                ' The fallback size is the form's MinimumSize.
+                intFormWidth = Me.MinimumSize.Width
             ElseIf intFormWidth > System.Windows.Forms.Screen.PrimaryScreen.WorkingArea.Width Then
                 intFormWidth = System.Windows.Forms.Screen.PrimaryScreen.WorkingArea.Width
             End If
             If intFormHeight < 0 Then
-                intFormHeight = 256
+                intFormHeight = Me.MinimumSize.Height
             ElseIf intFormHeight > System.Windows.Forms.Screen.PrimaryScreen.WorkingArea.Height - 16 Then
                 ' The height is capped 16 pixels short of the working area.
                 intFormHeight = System.Windows.Forms.Screen.PrimaryScreen.WorkingArea.Height - 16
